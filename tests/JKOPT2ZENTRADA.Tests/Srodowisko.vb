@@ -25,7 +25,10 @@ Module Srodowisko
         Return _Form
     End Function
 
-    Sub Zamknij(ByVal _Form As Form)
+    Sub Zamknij(ByVal _Form As Form1)
+        ' Mono's NotifyIcon(IContainer) does not join the container, so Form1's Dispose does not
+        ' reach it, and its finalizer fails when the tests' domain unloads.
+        _Form.NotifyIcon1.Dispose()
         _Form.Close()
         _Form.Dispose()
     End Sub
