@@ -178,9 +178,8 @@ Module Tds
             For Each Wiersz As Object() In Wiersze
                 If Not IsDBNull(Wiersz(i)) Then Wartosci.Add(Wiersz(i))
             Next
-            Dim Liczby As Boolean = Wartosci.TrueForAll(Function(v) TypeOf v Is Long OrElse TypeOf v Is Integer OrElse TypeOf v Is Short OrElse TypeOf v Is Byte)
-            Dim Calkowite As Boolean = Liczby
-            Liczby = Liczby OrElse Wartosci.TrueForAll(Function(v) TypeOf v Is Double OrElse TypeOf v Is Decimal OrElse TypeOf v Is Long OrElse TypeOf v Is Integer)
+            Dim Calkowite As Boolean = Wartosci.TrueForAll(Function(v) Type.GetTypeCode(v.GetType()) >= TypeCode.SByte AndAlso Type.GetTypeCode(v.GetType()) <= TypeCode.UInt64)
+            Dim Liczby As Boolean = Wartosci.TrueForAll(Function(v) Type.GetTypeCode(v.GetType()) >= TypeCode.SByte AndAlso Type.GetTypeCode(v.GetType()) <= TypeCode.Decimal)
             Dim Dziesietny As Match = Nothing
             If Liczby Then Dziesietny = Sql.Typ_Dziesietny(_Kolumny, r.GetName(i), If(Pozycje.ContainsKey(r.GetName(i)), Pozycje(r.GetName(i)), ""))
             If Dziesietny IsNot Nothing Then
