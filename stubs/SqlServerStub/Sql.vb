@@ -15,12 +15,23 @@ Module Sql
     Function Otworz(ByVal Plik As String) As SqliteConnection
         Dim _Baza As New SqliteConnection("Data Source=" & Plik)
         _Baza.Open()
-        For Each Tabela As String In Kolumny(_Baza).Values.Select(Function(k) k(0)).Distinct().ToList()
+        For Each Tabela As String In Tabele(_Baza)
             Using _Widok As New SqliteCommand("CREATE TEMP VIEW IF NOT EXISTS [" & Tabela & "__f] AS SELECT * FROM main.[" & Tabela & "]", _Baza)
                 _Widok.ExecuteNonQuery()
             End Using
         Next
         Return _Baza
+    End Function
+
+    Private Function Tabele(ByVal _Baza As SqliteConnection) As List(Of String)
+        Dim Wynik As New List(Of String)
+        Using _Polecenie As New SqliteCommand("SELECT name FROM sqlite_master WHERE type = 'table'", _Baza),
+              r As SqliteDataReader = _Polecenie.ExecuteReader()
+            Do While r.Read()
+                Wynik.Add(r.GetString(0))
+            Loop
+        End Using
+        Return Wynik
     End Function
 
     ' Column name: {table, declared type}; a name found in several tables keeps no table.
@@ -63,7 +74,7 @@ Module Sql
             Loop
         End Using
         If Funkcje.Count = 0 Then Return Tekst
-        Dim _Kolumny As Dictionary(Of String, String()) = Kolumny(_Baza)
+        Dim _Kolumny As Dictionary(Of String, String()) = Kolumny(_Baza), _Tabele As List(Of String) = Tabele(_Baza)
         For Each Funkcja As String() In Funkcje
             Dim Wywolanie As New Regex("(?:\[?dbo\]?\.)?\[?\b" & Funkcja(0) & "\b\]?\s*\(", Opcje)
             Dim m As Match = Wywolanie.Match(Tekst)
@@ -71,7 +82,7 @@ Module Sql
                 Dim Argumenty As List(Of String) = Podziel(Tekst, m.Index + m.Length, ")"c)
                 Dim Koniec As Integer = m.Index + m.Length + Argumenty.Sum(Function(a) a.Length + 1)
                 Dim Cialo As String = Funkcja(2)
-                For Each Tabela As String In _Kolumny.Values.Select(Function(k) k(0)).Where(Function(t) t <> "").Distinct()
+                For Each Tabela As String In _Tabele
                     Cialo = Regex.Replace(Cialo, "\b" & Tabela & "\b", Tabela & "__f", Opcje)
                 Next
                 Dim Parametry As String() = Funkcja(1).Split(","c)
