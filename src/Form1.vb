@@ -57,9 +57,7 @@ Public Class Form1
         'pl, de czy fr
         JK_Bibliotekax_4.JK_Module1.MyApp_Par_Dodatkowe.AddNew("portal_krajowy",
                                                                "(case TwrJ_JezykID when 1 then 'PL' when 3 then 'DE' when 5 then 'FR' else '??' end)")
-        ' ID 2 from this default list has no branch in the portal_krajowy default and falls to
-        ' '??'.
-        JK_Bibliotekax_4.JK_Module1.MyApp_Par_Dodatkowe.AddNew("języki (ID) do importu oddzielone przecinkiem", "1,2,5")
+        JK_Bibliotekax_4.JK_Module1.MyApp_Par_Dodatkowe.AddNew("języki (ID) do importu oddzielone przecinkiem", "1,3,5")
 
         'nazwa_produktu
         'max 50 znaków, dowolny tekst
@@ -241,8 +239,8 @@ Public Class Form1
         ' Repaints the form before the long synchronous run starts.
         Me.Refresh()
         ' Both timers are stopped for the whole run. The run calls DoEvents many times, and a
-        ' pending Tick would otherwise start a second export inside the first. Button1 stays
-        ' enabled during the run.
+        ' pending Tick would otherwise start a second export inside the first. For the same reason
+        ' Button1 is disabled while the export below runs.
         Timer1.Enabled = False
         Timer2.Enabled = False
 
@@ -266,7 +264,12 @@ Public Class Form1
         If Not demo Then
             Timer1.Enabled = False
             Timer2.Enabled = False
-            Eksportuj_Dane()
+            Button1.Enabled = False
+            Try
+                Eksportuj_Dane()
+            Finally
+                Button1.Enabled = True
+            End Try
         End If
 
         ' Both timers resume only when automatic export is on, and the countdown restarts from the
@@ -341,10 +344,10 @@ Public Class Form1
         SQLk = SQLk & "(" & JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("sugerowana_cena_odsprzedazy", False).ToString & ") as [sugerowana_cena_odsprzedazy],"
         SQLk = SQLk & "(" & JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("minimalny_zakup_opakowan", False).ToString & ") as [minimalny_zakup_opakowan],"
         ' Unlike the other columns, this one is fixed and needs dbo.JK_Dostepne_TWR, which
-        ' Funkcje_SQL creates at startup. As a scalar subquery it must get at most one row per
-        ' product. With no rows the column is NULL, because isnull applies only inside returned
-        ' rows.
-        SQLk = SQLk & "(SELECT isnull(twi_dostepne,0) FROM [dbo].[JK_Dostepne_TWR] (getdate(), Twr_TwrID)) as [dostepna_ilosc_opakowan],"
+        ' Funkcje_SQL creates at startup. As a scalar subquery it must give one row per product,
+        ' so the function's rows, one per warehouse, are summed. With no rows the column is NULL,
+        ' because isnull applies only inside returned rows.
+        SQLk = SQLk & "(SELECT sum(isnull(twi_dostepne,0)) FROM [dbo].[JK_Dostepne_TWR] (getdate(), Twr_TwrID)) as [dostepna_ilosc_opakowan],"
         SQLk = SQLk & "(" & JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("kod_kreskowy_ean", False).ToString & ") as [kod_kreskowy_ean]"
         '--------------------------------------------------------------------------------------
         Dim SQLz As String
@@ -370,10 +373,11 @@ Public Class Form1
         If dtK.Rows.Count > 0 Then
             Wynik = "Eksport przebiegł pomyślnie."
 
+            Dim _Plik As IO.TextWriter = Nothing
             Try
                 ' The CSV is written in Windows-1250 and replaces Cennik.csv on every run that has
                 ' rows.
-                Dim _Plik As IO.TextWriter = New IO.StreamWriter(_katalog & _Nazwa & ".csv".ToString, False,
+                _Plik = New IO.StreamWriter(_katalog & _Nazwa & ".csv".ToString, False,
                                                                  System.Text.Encoding.GetEncoding(1250))
                 ' The header order is the contract for the CSV. There are 31 fields, and the line
                 ' built below must append the same fields in the same order, including the three
@@ -409,9 +413,9 @@ Public Class Form1
                         _cpy_foto = ""
 
                         _cpy_foto = _cpy_foto & rw("portal_krajowy") & ";"
-                        _cpy_foto = _cpy_foto & rw("nazwa_produktu".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("krotki_opis_produktu".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("pelen_opis_produktu".ToString) & ";"
+                        _cpy_foto = _cpy_foto & Pole_CSV(rw("nazwa_produktu".ToString)) & ";"
+                        _cpy_foto = _cpy_foto & Pole_CSV(rw("krotki_opis_produktu".ToString)) & ";"
+                        _cpy_foto = _cpy_foto & Pole_CSV(rw("pelen_opis_produktu".ToString)) & ";"
                         _cpy_foto = _cpy_foto & rw("marka".ToString) & ";"
                         _cpy_foto = _cpy_foto & rw("numer_produktu".ToString) & ";"
                         _cpy_foto = _cpy_foto & "(zdjecie)" & ";"
@@ -819,8 +823,9 @@ Public Class Form1
                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis(
                         "#CZakończono eksport cennika." & Wynik, False, "", False, False)
                 End Try
-            Catch ex As IO.IOException
+            Catch ex As Exception
                 Wynik = "Eksport z błędami!" & vbNewLine & ex.Message
+                If _Plik IsNot Nothing Then _Plik.Close()
 
                 NotifyIcon1.ShowBalloonTip(150000, Me.Text,
                                            "Zakończono eksport danych." & vbNewLine & vbNewLine & Wynik,

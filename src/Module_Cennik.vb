@@ -24,9 +24,7 @@ Module Module_Cennik
                 ' IOException is caught at the end, so that error reaches the caller.
                 ile = pom_tab2.Rows(0)("dost") \ pom_tab2.Rows(0)("ZTS_Ilosc")
                 For Each wiersz_tab As DataRow In pom_tab2.Rows
-                    If wiersz_tab("dost") \ wiersz_tab("ZTS_Ilosc") > 0 Then
-                        ile = JK_MIN(ile, wiersz_tab("dost") \ wiersz_tab("ZTS_Ilosc"))
-                    End If
+                    ile = JK_MIN(ile, wiersz_tab("dost") \ wiersz_tab("ZTS_Ilosc"))
                 Next
             End If
 
@@ -43,12 +41,12 @@ Module Module_Cennik
                 Dim pom_opis As String = ""
 
 
-                ' Fields are joined in a fixed order with ";" and go in unquoted, so no value may
-                ' hold a semicolon or line break without shifting or splitting the row.
+                ' Fields are joined in a fixed order with ";". The name and descriptions go through
+                ' Pole_CSV, so a semicolon, quote or line break in them shifts or splits no row.
                 pom_opis = pom_opis & pom_row0("portal_krajowy") & ";"
-                pom_opis = pom_opis & pom_row0("nazwa_produktu".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("krotki_opis_produktu".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("pelen_opis_produktu".ToString) & ";"
+                pom_opis = pom_opis & Pole_CSV(pom_row0("nazwa_produktu".ToString)) & ";"
+                pom_opis = pom_opis & Pole_CSV(pom_row0("krotki_opis_produktu".ToString)) & ";"
+                pom_opis = pom_opis & Pole_CSV(pom_row0("pelen_opis_produktu".ToString)) & ";"
                 pom_opis = pom_opis & pom_row0("marka".ToString) & ";"
 
                 pom_opis = pom_opis & "zestaw_" & pom_row0("numer_produktu".ToString) & ";"
@@ -242,5 +240,15 @@ Module Module_Cennik
             Form_Status_Dodaj_Opis("#CZakończono eksport danych." & blad, False, "", False, False)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' A price list field as the CSV needs it: a value that holds the separator, a quote or a line
+    ''' break goes in quotes, with its own quotes doubled.
+    ''' </summary>
+    Function Pole_CSV(ByVal Wartosc As Object) As String
+        Dim Tekst As String = Wartosc.ToString
+        If Tekst.IndexOfAny({";"c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return Tekst
+        Return """" & Tekst.Replace("""", """""") & """"
+    End Function
 
 End Module

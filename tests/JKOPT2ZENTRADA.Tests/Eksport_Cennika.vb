@@ -8,13 +8,15 @@ Public Class Eksport_Cennika
     Sub Cennik_ma_wiersz_na_towar_i_jezyk_log_status_i_kopie_na_FTP()
         Dim e As New Eksport()
         Assert.Equal(Naglowek, e.Wiersze(0))
-        Assert.Equal({"FR;Tasse jaune", "PL;Komplet śniadaniowy", "PL;Komplet śniadaniowy", "PL;Kubek żółty"},
-                     e.Wiersze.Skip(1).Select(Function(w) String.Join(";", w.Split(";"c).Take(2))).OrderBy(Function(w) w, StringComparer.Ordinal).ToArray())
-        Assert.All(e.Wiersze, Sub(w) Assert.Equal(31, w.Split(";"c).Length))
+        Assert.Equal({"DE;Gelbe Tasse", "FR;Tasse jaune", "PL;Komplet śniadaniowy", "PL;Komplet śniadaniowy", "PL;Kubek żółty", "PL;Zestaw ""Duo"""},
+                     e.Wiersze.Skip(1).Select(Function(w) String.Join(";", Pola(w).Take(2))).OrderBy(Function(w) w, StringComparer.Ordinal).ToArray())
+        Assert.All(e.Wiersze, Sub(w) Assert.Equal(31, Pola(w).Length))
         Dim Kubek As String() = e.Wiersz("PL;Kubek żółty")
         Assert.Equal({"Porcelana Ćmielów", "KUBEK", "PLN", "23" & Przecinek & "00", "12" & Przecinek & "50"}, {Kubek(4), Kubek(5), Kubek(7), Kubek(8), Kubek(9)})
-        Assert.Equal("7" & Przecinek & "0000", Kubek(27))
+        Assert.Equal("12" & Przecinek & "0000", Kubek(27))
         Assert.Equal("5901234123457", Kubek(30))
+        Dim Duo As String() = e.Wiersz("PL;Zestaw ""Duo""")
+        Assert.Equal({"Kubek; talerz", "DUO", "5901234123488"}, {Duo(2), Duo(5), Duo(30)})
         Assert.Equal(File.ReadAllBytes(Path.Combine(e.Katalog, "Cennik.csv")), e.Plik_Ftp("Cennik.csv"))
         Assert.Contains("Zakończono eksport cennika.Eksport przebiegł pomyślnie.", e.Log)
         Assert.Equal("Rozpoczynam eksport cennika...", e.Status.First().Substring(10))
@@ -52,8 +54,9 @@ Public Class Eksport_Cennika
     <Fact>
     Sub Zestaw_liczy_cale_zestawy_ze_stanu_skladnikow()
         Dim e As New Eksport()
-        Dim Zestaw As String() = e.Wiersze.Single(Function(w) w.Contains(";zestaw_KOMPLET;")).Split(";"c)
-        Assert.Equal("3", Zestaw(27))
+        Dim Zestaw As String() = Pola(e.Wiersze.Single(Function(w) w.Contains(";zestaw_KOMPLET;")))
+        Assert.Equal({"Komplet; kubek i dwa talerze", "3"}, {Zestaw(3), Zestaw(27)})
+        Assert.DoesNotContain(e.Wiersze, Function(w) w.Contains(";zestaw_DUO;"))
         Assert.Equal("http://sklep.example/zdjecia/zestaw_KOMPLET_1.jpg", Zestaw(6))
         Assert.Equal(Dane_Binarne(4), e.Plik_Ftp("zestaw_KOMPLET_1.jpg"))
     End Sub
@@ -61,14 +64,37 @@ Public Class Eksport_Cennika
     <Fact>
     Sub Odmowa_FTP_zostawia_wiersze_i_zapisuje_blad()
         Dim e As New Eksport("Hasło FTP pliki", "zle", "Hasło FTP zdjęcia", "zle")
-        Assert.Equal(5, e.Wiersze.Length)
+        Assert.Equal(7, e.Wiersze.Length)
         Assert.False(File.Exists(Path.Combine(e.Zdalny, "Cennik.csv")))
         Assert.Contains("Zakończono eksport cennika.Eksport z błędami!", e.Log)
         Assert.Contains(e.Status, Function(s) s.Contains("Zakończono eksport zdjęcia towaru (Linki).Eksport z błędami!"))
     End Sub
 
     <Fact>
+    Sub Blad_w_wierszach_konczy_eksport_bledem_a_automat_trwa()
+        Dim e As New Eksport(Sub(f) f.CheckBox1.Checked = True, "ESklepId", "2")
+        Assert.Contains("Zakończono eksport danych.Eksport z błędami!", e.Log)
+        Assert.True(e.Timery)
+    End Sub
+
+    <Fact>
+    Sub Klikniecie_w_trakcie_eksportu_nie_zaczyna_drugiego()
+        Dim e As New Eksport(Sub(f)
+                                 Dim Klik As Boolean = False
+                                 AddHandler f.TSL_Status.TextChanged,
+                                     Sub()
+                                         If Klik OrElse Not f.TSL_Status.Text.StartsWith("Eksportuję towar") Then Exit Sub
+                                         Klik = True
+                                         f.Button1.PerformClick()
+                                     End Sub
+                             End Sub)
+        Assert.Single(Text.RegularExpressions.Regex.Matches(e.Log, "Rozpoczynam eksport cennika"))
+        Assert.Contains("Zakończono eksport cennika.Eksport przebiegł pomyślnie.", e.Log)
+    End Sub
+
+    <Fact>
     Sub Brak_wierszy_konczy_bez_cennika()
+
         Dim e As New Eksport("ESklepId", "99")
         Assert.Null(e.Wiersze)
         Assert.Contains("Brak danych do eksportu.", e.Log)

@@ -52,12 +52,17 @@ Module Srodowisko
         Public Wiersze As String()
         Public Log As String
         Public Status As List(Of String)
+        Public Timery As Boolean
+
+        Sub New(ByVal ParamArray Ustawienia As String())
+            Me.New(Nothing, Ustawienia)
+        End Sub
 
         ''' <summary>
         ''' Starts the window, sets the settings (name, value, ...), passes the licence check as
-        ''' a test may (demo False) and clicks "Eksportuj teraz".
+        ''' a test may (demo False), hands the window to Przed_Kliknieciem and clicks "Eksportuj teraz".
         ''' </summary>
-        Sub New(ByVal ParamArray Ustawienia As String())
+        Sub New(ByVal Przed_Kliknieciem As Action(Of Form1), ByVal ParamArray Ustawienia As String())
             Directory.CreateDirectory(Katalog)
             Directory.CreateDirectory(Zdalny)
             Dim _Form As Form1 = Otworz()
@@ -72,7 +77,9 @@ Module Srodowisko
             Next
             Dim Poczatek As Integer = Srodowisko.Status().Count
             _Form.demo = False
+            If Przed_Kliknieciem IsNot Nothing Then Przed_Kliknieciem(_Form)
             _Form.Button1.PerformClick()
+            Timery = _Form.Timer1.Enabled AndAlso _Form.Timer2.Enabled
             Zamknij(_Form)
             Status = Srodowisko.Status().Skip(Poczatek).ToList()
             Log = File.ReadAllText(Directory.GetFiles(Katalog, "LOG_Cennik_*.csv").Single())
@@ -81,14 +88,21 @@ Module Srodowisko
             End If
         End Sub
 
+        ''' <summary>The fields of the row whose first two fields are Poczatek.</summary>
         Function Wiersz(ByVal Poczatek As String) As String()
-            Return Wiersze.Single(Function(w) w.StartsWith(Poczatek)).Split(";"c)
+            Return Wiersze.Select(AddressOf Pola).Single(Function(p) String.Join(";", p.Take(2)) = Poczatek)
         End Function
 
         Function Plik_Ftp(ByVal Nazwa As String) As Byte()
             Return File.ReadAllBytes(Path.Combine(Zdalny, Nazwa))
         End Function
     End Class
+
+    ''' <summary>The fields of a CSV line: a quoted field keeps its semicolons and loses its quotes.</summary>
+    Function Pola(ByVal Wiersz As String) As String()
+        Return RegularExpressions.Regex.Split(Wiersz, ";(?=(?:[^""]*""[^""]*"")*[^""]*$)").Select(
+            Function(p) If(p.StartsWith(""""), p.Substring(1, p.Length - 2).Replace("""""", """"), p)).ToArray()
+    End Function
 
     Function Dane_Binarne(ByVal Nr As Byte) As Byte()
         Return {&HFF, &HD8, &HFF, &HE0, 0, &H10, &H4A, &H46, &H49, &H46, Nr}
