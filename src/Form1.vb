@@ -293,7 +293,7 @@ Public Class Form1
         ' The log name has one-second resolution, for example LOG_Cennik_yyyyMMdd_HHmmss.csv. Two
         ' runs starting in the same second write the same file, and the later one replaces it.
         Dim _Plik_LOG As IO.TextWriter = New IO.StreamWriter(
-            _katalog & "LOG_" & _Nazwa & "_" & Format(Now(), "yyyyMMdd_HHmmss") & ".csv".ToString)
+            _katalog & "LOG_" & _Nazwa & "_" & Format(Now(), "yyyyMMdd_HHmmss") & ".csv")
 
         Me.Refresh()
 
@@ -377,7 +377,7 @@ Public Class Form1
             Try
                 ' The CSV is written in Windows-1250 and replaces Cennik.csv on every run that has
                 ' rows.
-                _Plik = New IO.StreamWriter(_katalog & _Nazwa & ".csv".ToString, False,
+                _Plik = New IO.StreamWriter(_katalog & _Nazwa & ".csv", False,
                                                                  System.Text.Encoding.GetEncoding(1250))
                 ' The header order is the contract for the CSV. There are 31 fields, and the line
                 ' built below must append the same fields in the same order, including the three
@@ -413,36 +413,36 @@ Public Class Form1
                         _cpy_foto = ""
 
                         _cpy_foto = _cpy_foto & rw("portal_krajowy") & ";"
-                        _cpy_foto = _cpy_foto & Pole_CSV(rw("nazwa_produktu".ToString)) & ";"
-                        _cpy_foto = _cpy_foto & Pole_CSV(rw("krotki_opis_produktu".ToString)) & ";"
-                        _cpy_foto = _cpy_foto & Pole_CSV(rw("pelen_opis_produktu".ToString)) & ";"
-                        _cpy_foto = _cpy_foto & rw("marka".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("numer_produktu".ToString) & ";"
+                        _cpy_foto = _cpy_foto & Pole_CSV(rw("nazwa_produktu")) & ";"
+                        _cpy_foto = _cpy_foto & Pole_CSV(rw("krotki_opis_produktu")) & ";"
+                        _cpy_foto = _cpy_foto & Pole_CSV(rw("pelen_opis_produktu")) & ";"
+                        _cpy_foto = _cpy_foto & rw("marka") & ";"
+                        _cpy_foto = _cpy_foto & rw("numer_produktu") & ";"
                         _cpy_foto = _cpy_foto & "(zdjecie)" & ";"
-                        _cpy_foto = _cpy_foto & rw("waluta".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("stawka_podatku".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("cena_netto_za_sztuke".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_ilosc1".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_cena1".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_ilosc2".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_cena2".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_ilosc3".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_cena3".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("ilosc_sztuk_w_opakowaniu".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("czas_dostawy".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("aktywny_do".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("waga".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("oferta_specjalna".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("shop_grupa_produktowID1".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("shop_grupa_produktowID2".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("shop_grupa_produktowID3".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("isTradeSafe".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("sugerowana_cena_odsprzedazy".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("minimalny_zakup_opakowan".ToString) & ";"
-                        _cpy_foto = _cpy_foto & rw("dostepna_ilosc_opakowan".ToString) & ";"
+                        _cpy_foto = _cpy_foto & rw("waluta") & ";"
+                        _cpy_foto = _cpy_foto & rw("stawka_podatku") & ";"
+                        _cpy_foto = _cpy_foto & rw("cena_netto_za_sztuke") & ";"
+                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_ilosc1") & ";"
+                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_cena1") & ";"
+                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_ilosc2") & ";"
+                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_cena2") & ";"
+                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_ilosc3") & ";"
+                        _cpy_foto = _cpy_foto & rw("cena_od_ilosci_cena3") & ";"
+                        _cpy_foto = _cpy_foto & rw("ilosc_sztuk_w_opakowaniu") & ";"
+                        _cpy_foto = _cpy_foto & rw("czas_dostawy") & ";"
+                        _cpy_foto = _cpy_foto & rw("aktywny_do") & ";"
+                        _cpy_foto = _cpy_foto & rw("waga") & ";"
+                        _cpy_foto = _cpy_foto & rw("oferta_specjalna") & ";"
+                        _cpy_foto = _cpy_foto & rw("shop_grupa_produktowID1") & ";"
+                        _cpy_foto = _cpy_foto & rw("shop_grupa_produktowID2") & ";"
+                        _cpy_foto = _cpy_foto & rw("shop_grupa_produktowID3") & ";"
+                        _cpy_foto = _cpy_foto & rw("isTradeSafe") & ";"
+                        _cpy_foto = _cpy_foto & rw("sugerowana_cena_odsprzedazy") & ";"
+                        _cpy_foto = _cpy_foto & rw("minimalny_zakup_opakowan") & ";"
+                        _cpy_foto = _cpy_foto & rw("dostepna_ilosc_opakowan") & ";"
                         _cpy_foto = _cpy_foto & "(zdjecie2);"
                         _cpy_foto = _cpy_foto & "(zdjecie3);"
-                        _cpy_foto = _cpy_foto & rw("kod_kreskowy_ean".ToString)
+                        _cpy_foto = _cpy_foto & rw("kod_kreskowy_ean")
                         If foto_atrybuty Then
                             Try
                                 TSL_Status.Text = "Eksportuję zdjęcia towaru (Linki)" & rw("Twr_Kod")
@@ -781,7 +781,7 @@ Public Class Form1
                             JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj(
                                 "Katalog FTP pliki", False), "/") &
                         _Nazwa & ".csv"
-                    Dim File_Local As String = (_katalog & _Nazwa & ".csv".ToString)
+                    Dim File_Local As String = _katalog & _Nazwa & ".csv"
 
                     ' Get the object used to communicate with the server.
                     Dim _Request1 As System.Net.FtpWebRequest = CType(System.Net.WebRequest.Create(_File_FTP),

@@ -44,41 +44,41 @@ Module Module_Cennik
                 ' Fields are joined in a fixed order with ";". The name and descriptions go through
                 ' Pole_CSV, so a semicolon, quote or line break in them shifts or splits no row.
                 pom_opis = pom_opis & pom_row0("portal_krajowy") & ";"
-                pom_opis = pom_opis & Pole_CSV(pom_row0("nazwa_produktu".ToString)) & ";"
-                pom_opis = pom_opis & Pole_CSV(pom_row0("krotki_opis_produktu".ToString)) & ";"
-                pom_opis = pom_opis & Pole_CSV(pom_row0("pelen_opis_produktu".ToString)) & ";"
-                pom_opis = pom_opis & pom_row0("marka".ToString) & ";"
+                pom_opis = pom_opis & Pole_CSV(pom_row0("nazwa_produktu")) & ";"
+                pom_opis = pom_opis & Pole_CSV(pom_row0("krotki_opis_produktu")) & ";"
+                pom_opis = pom_opis & Pole_CSV(pom_row0("pelen_opis_produktu")) & ";"
+                pom_opis = pom_opis & pom_row0("marka") & ";"
 
-                pom_opis = pom_opis & "zestaw_" & pom_row0("numer_produktu".ToString) & ";"
+                pom_opis = pom_opis & "zestaw_" & pom_row0("numer_produktu") & ";"
                 ' Stands in for the first photo address; replaced in the photo loop or cleared
                 ' before the row is written.
                 pom_opis = pom_opis & "(zdjecie);"
 
-                pom_opis = pom_opis & pom_row0("waluta".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("stawka_podatku".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("cena_netto_za_sztuke".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("cena_od_ilosci_ilosc1".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("cena_od_ilosci_cena1".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("cena_od_ilosci_ilosc2".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("cena_od_ilosci_cena2".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("cena_od_ilosci_ilosc3".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("cena_od_ilosci_cena3".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("ilosc_sztuk_w_opakowaniu".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("czas_dostawy".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("aktywny_do".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("waga".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("oferta_specjalna".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("shop_grupa_produktowID1".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("shop_grupa_produktowID2".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("shop_grupa_produktowID3".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("isTradeSafe".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("sugerowana_cena_odsprzedazy".ToString) & ";"
-                pom_opis = pom_opis & pom_row0("minimalny_zakup_opakowan".ToString) & ";"
+                pom_opis = pom_opis & pom_row0("waluta") & ";"
+                pom_opis = pom_opis & pom_row0("stawka_podatku") & ";"
+                pom_opis = pom_opis & pom_row0("cena_netto_za_sztuke") & ";"
+                pom_opis = pom_opis & pom_row0("cena_od_ilosci_ilosc1") & ";"
+                pom_opis = pom_opis & pom_row0("cena_od_ilosci_cena1") & ";"
+                pom_opis = pom_opis & pom_row0("cena_od_ilosci_ilosc2") & ";"
+                pom_opis = pom_opis & pom_row0("cena_od_ilosci_cena2") & ";"
+                pom_opis = pom_opis & pom_row0("cena_od_ilosci_ilosc3") & ";"
+                pom_opis = pom_opis & pom_row0("cena_od_ilosci_cena3") & ";"
+                pom_opis = pom_opis & pom_row0("ilosc_sztuk_w_opakowaniu") & ";"
+                pom_opis = pom_opis & pom_row0("czas_dostawy") & ";"
+                pom_opis = pom_opis & pom_row0("aktywny_do") & ";"
+                pom_opis = pom_opis & pom_row0("waga") & ";"
+                pom_opis = pom_opis & pom_row0("oferta_specjalna") & ";"
+                pom_opis = pom_opis & pom_row0("shop_grupa_produktowID1") & ";"
+                pom_opis = pom_opis & pom_row0("shop_grupa_produktowID2") & ";"
+                pom_opis = pom_opis & pom_row0("shop_grupa_produktowID3") & ";"
+                pom_opis = pom_opis & pom_row0("isTradeSafe") & ";"
+                pom_opis = pom_opis & pom_row0("sugerowana_cena_odsprzedazy") & ";"
+                pom_opis = pom_opis & pom_row0("minimalny_zakup_opakowan") & ";"
                 ' Number of whole bundles the component stock allows, as computed above.
                 pom_opis = pom_opis & ile & ";"
                 pom_opis = pom_opis & "(zdjecie2);"
                 pom_opis = pom_opis & "(zdjecie3);"
-                pom_opis = pom_opis & pom_row0("kod_kreskowy_ean".ToString) 'bez separatora
+                pom_opis = pom_opis & pom_row0("kod_kreskowy_ean") 'bez separatora
 
 
                 If FOTO_Linki = True Then
