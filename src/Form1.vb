@@ -306,10 +306,9 @@ Public Class Form1
         Timer1.Enabled = False
 
 
-        ' Despite its name, foto_atrybuty is True for every setting except "1", and True selects
-        ' the links branch (DaneBinarneLinki). Only "1" selects the attribute branch in the Else
-        ' below.
-        Dim foto_atrybuty As Boolean = IIf(JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj(
+        ' True for every setting except "1", and True selects the links branch (DaneBinarneLinki).
+        ' Only "1" selects the attribute branch in the Else below.
+        Dim foto_linki As Boolean = IIf(JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj(
             "Foto z atrybutow - 1 lub z linkow - 2", False).ToString.Trim = "1", False, True)
         '--------------------------------------------------------------------------------------
         Dim SQLk As String
@@ -443,7 +442,7 @@ Public Class Form1
                         _cpy_foto = _cpy_foto & "(zdjecie2);"
                         _cpy_foto = _cpy_foto & "(zdjecie3);"
                         _cpy_foto = _cpy_foto & rw("kod_kreskowy_ean")
-                        If foto_atrybuty Then
+                        If foto_linki Then
                             Try
                                 TSL_Status.Text = "Eksportuję zdjęcia towaru (Linki)" & rw("Twr_Kod")
                                 Dim _dt_2 As DataTable = JK_Bibliotekax_4.Module_JK_Tabele.Tabela_Select(
@@ -763,7 +762,7 @@ Public Class Form1
                     End If
 
                     '--- zestawy
-                    Zestawy_Towaru(Me, _Plik, "", foto_atrybuty, _Plik_LOG, rw)
+                    Zestawy_Towaru(Me, _Plik, "", foto_linki, _Plik_LOG, rw)
                 Next
                 ' The CSV must be flushed and closed before the upload below, because the upload
                 ' reads the file back from disk with ReadAllBytes.
